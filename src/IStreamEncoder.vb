@@ -19,4 +19,7 @@ Public Interface IStreamEncoder
     ''' <summary>Each StreamEncoder must implement this property. In Properties must add a copy method for copying itself.</summary>
     Property Properties() As EncoderProperties
 
+    ''' <summary>Sets or gets the stream provider that sends the encoder's data.</summary>
+    Property Provider() As Common.IStreamProvider
+
 End Interface

@@ -90,7 +90,7 @@ Partial Public MustInherit Class StreamEncoder
     ''' <summary>
     ''' Gets or sets the current stream provider 
     ''' </summary>
-    Protected Property Provider() As IStreamProvider
+    Protected Property Provider() As IStreamProvider Implements IStreamEncoder.Provider
         Get
             Return _provider
         End Get

@@ -244,7 +244,7 @@ Public Class ServerObjects
         ''' <summary>
         ''' Always returns Nothing and drops assignments, so Send must not be called through it.
         ''' </summary>
-        Public Property Provider As IStreamProvider
+        Public Property Provider As IStreamProvider Implements IStreamEncoder.Provider
             Get
                 Return Nothing
             End Get
