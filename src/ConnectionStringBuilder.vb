@@ -28,9 +28,9 @@ Public Class ConnectionStringBuilder
 #Region " Private vars "
     Private _MediumType As MediumType = MediumType.None
     ''' <summary>
-    ''' The default host is this machine's name at construction time.
+    ''' The default host is this machine's loopback address, as the DefaultValue of EthernetHost.
     ''' </summary>
-    Private _EthernetHost As String = Environment.MachineName
+    Private _EthernetHost As String = "127.0.0.1"
     Private _EthernetPort As Int32 = 4001
     Private _SerialPortName As String = "COM1"
     Private _SerialBaudRate As SerialBaudRate = SerialBaudRate.BR_9600
@@ -148,7 +148,7 @@ Public Class ConnectionStringBuilder
     ''' <returns>Result</returns>
     <DebuggerHidden()>
     Protected Friend Overridable Function TryCastString(ByVal connectionString As String) As Boolean
-        SyncLock New Object()
+        SyncLock Me
             ' Nothing or an empty string returns False and leaves all fields unchanged.
             If String.IsNullOrEmpty(connectionString) Then Return False
             ' Fields are read by position. "Serial;COM1;BR_9600;None;DB_8;One;None" has 7 parts
@@ -161,7 +161,7 @@ Public Class ConnectionStringBuilder
                 _MediumType = CType([Enum].Parse(GetType(MediumType), info(0)), MediumType)
             Catch ex As Exception
                 _MediumType = MediumType.None
-                Return True
+                Return False
             End Try
 
             Try
@@ -207,7 +207,7 @@ Public Class ConnectionStringBuilder
     ''' <returns>Result</returns>
     <DebuggerHidden()>
     Protected Overridable Function GetConnectionString() As String
-        SyncLock New Object()
+        SyncLock Me
             Select Case _MediumType
                 Case MediumType.None
                     ' This gives just "None", matching the DefaultValue of ConnectionString.

@@ -46,7 +46,9 @@ Public Class EncoderProperties
     ''' <param name="key">key of property</param>
     ''' <returns>Result of remove process</returns>
     Public Overloads Function Remove(ByVal key As String) As Boolean
-        Return MyBase.Remove(key)
+        Dim removed As Boolean = MyBase.Remove(key)
+        If removed Then RaiseEvent Changed()
+        Return removed
     End Function
 
     ''' <summary>

@@ -144,9 +144,9 @@ Public Class Server
     ''' <returns>ConnectionID of added connection</returns>
     Protected Friend Function AddConnection(ByVal connectionID As Integer, ByVal connection As ServiceConnection) As Integer
         If connection Is Nothing Then Return 0
-        ' The state handler is attached before the insert, so a failing Add leaves it subscribed.
-        AddHandler connection.DeviceConnection.StateChanged, AddressOf ManagedConnection_DeviceStateChanged
+        ' The state handler is attached after the insert, so a failing Add leaves it unsubscribed.
         _connections.Add(connectionID, connection)
+        AddHandler connection.DeviceConnection.StateChanged, AddressOf ManagedConnection_DeviceStateChanged
         Return connectionID
     End Function
     ''' <summary> Gets the first connection with this ID of the device. </summary>

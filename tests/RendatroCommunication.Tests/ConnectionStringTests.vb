@@ -26,6 +26,7 @@ Public Class ConnectionStringTests
     <InlineData("Serial;COM1;BR_9600;None")>
     <InlineData("Serial;COM1;BR_9600;None;DB_9;One;None")>
     <InlineData("5;host;4001")>
+    <InlineData("Ethernets;host;4001")>
     <InlineData("")>
     Public Sub InvalidStringsAreNotValid(ByVal connectionString As String)
         Assert.False(ConnectionStringBuilder.IsValid(connectionString))

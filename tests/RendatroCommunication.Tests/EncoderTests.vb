@@ -53,11 +53,13 @@ Public Class EncoderTests
         encoder.Properties.Add("Delimiter", "CR")
         encoder.Properties("Delimiter") = "LF"
         Assert.Equal(2, encoder.Changes)
+        Assert.True(encoder.Properties.Remove("Delimiter"))
+        Assert.Equal(3, encoder.Changes)
         Dim old As EncoderProperties = encoder.Properties
         encoder.Properties = Nothing
-        Assert.Equal(3, encoder.Changes)
+        Assert.Equal(4, encoder.Changes)
         old.Clear()
-        Assert.Equal(3, encoder.Changes)
+        Assert.Equal(4, encoder.Changes)
         Assert.Empty(encoder.Properties)
     End Sub
 
