@@ -122,7 +122,7 @@ Public Class ServiceTests
         manager.SetConnectionState(remote.ConnectionID, True)
         Assert.True(WaitFor(Function() log.Contains("remote " & remote.ConnectionID & " True")))
         Assert.True(device.IsConnected)
-        Assert.True(remoteDevice.IsConnected2)
+        Assert.True(remoteDevice.IsConnected)
         Dim received As String = ""
         AddHandler local.ReceivedEvent, Sub(b) received &= Text(b)
         Assert.True(local.Connect())

@@ -156,13 +156,13 @@ Public Class ServerObjects
         End Property
 
         ''' <summary>
-        ''' Changes only the flag read by IsConnected2; no StateChanged event is raised.
+        ''' Changes only the flag read by IsConnected; no StateChanged event is raised.
         ''' </summary>
         Public Sub SetConnectionState(ByVal connected As Boolean)
             _isConnected = connected
         End Sub
 
-        Public ReadOnly Property IsConnected2 As Boolean
+        Public ReadOnly Property IsConnected As Boolean
             Get
                 Return _isConnected
             End Get
