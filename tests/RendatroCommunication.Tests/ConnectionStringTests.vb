@@ -3,7 +3,7 @@ Imports System.IO.Ports
 Imports Rendatro.Communication.Localization
 Imports Xunit
 
-''' <summary>J1 connection strings and J2 property-grid texts.</summary>
+''' <summary>Connection strings and property-grid texts.</summary>
 Public Class ConnectionStringTests
 
     <Fact>

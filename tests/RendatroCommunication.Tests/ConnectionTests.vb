@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 Imports Rendatro.Communication.Common
 Imports Xunit
 
-''' <summary>J4 Ethernet client, J5 serial client, J6 listening, J7 keep connected.</summary>
+''' <summary>Ethernet client, serial client, listening and keep connected.</summary>
 Public Class ConnectionTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports Rendatro.Communication.Common
 Imports Xunit
 
-''' <summary>J3 stream encoders.</summary>
+''' <summary>Stream encoders.</summary>
 Public Class EncoderTests
 
     ''' <summary>Counts PropertiesChanged calls.</summary>

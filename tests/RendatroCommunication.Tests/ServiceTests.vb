@@ -4,7 +4,7 @@ Imports Rendatro.Communication.Service
 Imports Rendatro.Communication.Service.Manager
 Imports Xunit
 
-''' <summary>J8 service relay, J9 dispatcher, J10 remote management.</summary>
+''' <summary>Service relay, dispatcher and remote management.</summary>
 Public Class ServiceTests
 
     <Fact>
