@@ -123,9 +123,7 @@ Public Class ConnectionStringBuilder
     <DebuggerHidden()>
     Public Shared Function IsValid(ByVal connectionString As String) As Boolean
         Dim b As New ConnectionStringBuilder
-        Dim res As Boolean = b.TryCastString(connectionString)
-        b = Nothing
-        Return res
+        Return b.TryCastString(connectionString)
     End Function
     ''' <summary>
     ''' Check connection string
@@ -154,7 +152,6 @@ Public Class ConnectionStringBuilder
             ' Fields are read by position. "Serial;COM1;BR_9600;None;DB_8;One;None" has 7 parts
             ' and "Ethernet;host;4001" has 3. Any parts beyond those are ignored.
             Dim info() As String = connectionString.Split(New Char() {";"c})
-            If info.Length < 0 Then Return False
             Try
                 ' Enum.Parse here is case-sensitive. It also accepts numeric text such as "5",
                 ' whether or not MediumType defines that value.
