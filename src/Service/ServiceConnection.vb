@@ -9,7 +9,7 @@ Public Class ServiceConnection
     Inherits Connection
     Implements IConnectionsInfo
 
-#Region "PART:     C O N N E C T I O N S   ( C L I E N T S )"
+#Region " Connections (clients) "
 
     ''' <summary>Event raised whenever the remote connection state of this connection changes.</summary>
     Public Event RemoteStateChanged As RemoteStateChangedEventHandler
@@ -23,7 +23,7 @@ Public Class ServiceConnection
 #End Region
 
 
-#Region "PART:     C O N N E C T I O N S   ( S E R V E R )"
+#Region " Connections (server) "
     ' _____________________________________________________________________________________________________
     Protected WithEvents _deviceConnection As Connection
     ''' <summary>
